@@ -110,13 +110,9 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
     End Class
 
-    Public Class Items
-        Friend ReadOnly m_list As New List(Of Object)
-        Private ReadOnly m_folder As MAPIFolder
-
-        Friend Sub New(ByVal folder As MAPIFolder)
-            m_folder = folder
-        End Sub
+    ' Outlook's collections count from 1.
+    Public Class OutlookCollection(Of T)
+        Friend ReadOnly m_list As New List(Of T)
 
         Public ReadOnly Property Count As Integer
             Get
@@ -124,11 +120,21 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Object
+        Default Public ReadOnly Property Item(ByVal index As Integer) As T
             Get
                 Return m_list(index - 1)
             End Get
         End Property
+    End Class
+
+    Public Class Items
+        Inherits OutlookCollection(Of Object)
+
+        Private ReadOnly m_folder As MAPIFolder
+
+        Friend Sub New(ByVal folder As MAPIFolder)
+            m_folder = folder
+        End Sub
 
         ' A new item of the given type, filed in this folder.
         Public Function Add(Optional ByVal itemType As OlItemType = OlItemType.olMailItem) As Object
@@ -186,42 +192,19 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Selection
-        Friend ReadOnly m_list As New List(Of Object)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Object
-            Get
-                Return m_list(index - 1)
-            End Get
-        End Property
+        Inherits OutlookCollection(Of Object)
     End Class
 
     Public Class Inspectors
+        Inherits OutlookCollection(Of Inspector)
+
         Private ReadOnly m_app As Application
-        Private ReadOnly m_list As New List(Of Inspector)
 
         Public Event NewInspector(ByVal inspector As Inspector)
 
         Friend Sub New(ByVal app As Application)
             m_app = app
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Inspector
-            Get
-                Return m_list(index - 1)
-            End Get
-        End Property
 
         Public Function Add(ByVal item As Object) As Inspector
             Add = New Inspector(m_app, item)
@@ -301,19 +284,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Attachments
-        Private ReadOnly m_list As New List(Of Attachment)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Attachment
-            Get
-                Return m_list(index - 1)
-            End Get
-        End Property
+        Inherits OutlookCollection(Of Attachment)
 
         ' Takes the file's name and bytes at once, so the file may go right after.
         Public Function Add(ByVal source As String) As Attachment
