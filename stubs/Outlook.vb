@@ -4,7 +4,6 @@
 Namespace Microsoft.Office.Interop.Outlook
 
     Public Enum OlDefaultFolders
-        olFolderDeletedItems = 3
         olFolderOutbox = 4
         olFolderSentMail = 5
         olFolderInbox = 6
@@ -19,13 +18,14 @@ Namespace Microsoft.Office.Interop.Outlook
 
     Public Class Application
         Private ReadOnly m_session As [NameSpace]
-        Private m_activeExplorer As Explorer
-        Private m_activeInspector As Inspector
-        Private m_activeWindow As Object
 
         Public ReadOnly Property Explorers As New Explorers(Me)
         Public ReadOnly Property Inspectors As New Inspectors(Me)
         Public ReadOnly Property Version As String = "16.0.0.0"
+        Public ReadOnly Property ActiveExplorer As Explorer
+        Public ReadOnly Property ActiveInspector As Inspector
+        ' The window shown last, explorer or inspector.
+        Public ReadOnly Property ActiveWindow As Object
 
         ' ownAddress is the mailbox's own address, which a reply to all leaves out.
         Public Sub New(ByVal ownAddress As String)
@@ -36,28 +36,9 @@ Namespace Microsoft.Office.Interop.Outlook
             Return m_session
         End Function
 
-        Public ReadOnly Property ActiveExplorer As Explorer
-            Get
-                Return m_activeExplorer
-            End Get
-        End Property
-
-        Public ReadOnly Property ActiveInspector As Inspector
-            Get
-                Return m_activeInspector
-            End Get
-        End Property
-
-        ' The window shown last, explorer or inspector.
-        Public ReadOnly Property ActiveWindow As Object
-            Get
-                Return m_activeWindow
-            End Get
-        End Property
-
         Friend Sub Shown(ByVal window As Object)
-            m_activeWindow = window
-            If TypeOf window Is Explorer Then m_activeExplorer = window Else m_activeInspector = window
+            _ActiveWindow = window
+            If TypeOf window Is Explorer Then _ActiveExplorer = window Else _ActiveInspector = window
         End Sub
     End Class
 
@@ -235,6 +216,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
     Public Class MailItem
         Private ReadOnly m_session As [NameSpace]
+
 
         Public Property Subject As String = ""
         Public Property Body As String = ""
