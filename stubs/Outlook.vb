@@ -19,7 +19,7 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Class Application
         Private ReadOnly m_session As [NameSpace]
 
-        Public ReadOnly Property Explorers As New Explorers(Me)
+        Public ReadOnly Property Explorers As New Explorers()
         Public ReadOnly Property Inspectors As New Inspectors(Me)
         Public ReadOnly Property Version As String = "16.0.0.0"
         Public ReadOnly Property ActiveExplorer As Explorer
@@ -132,28 +132,19 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Explorers
-        Private ReadOnly m_app As Application
-
         Public Event NewExplorer(ByVal explorer As Explorer)
 
-        Friend Sub New(ByVal app As Application)
-            m_app = app
-        End Sub
-
         Public Function Add(ByVal folder As MAPIFolder) As Explorer
-            Add = New Explorer(m_app, folder)
+            Add = New Explorer(folder)
             RaiseEvent NewExplorer(Add)
         End Function
     End Class
 
     Public Class Explorer
-        Private ReadOnly m_app As Application
-
         Public ReadOnly Property CurrentFolder As MAPIFolder
         Public ReadOnly Property Selection As New Selection()
 
-        Friend Sub New(ByVal app As Application, ByVal folder As MAPIFolder)
-            m_app = app
+        Friend Sub New(ByVal folder As MAPIFolder)
             CurrentFolder = folder
         End Sub
 
@@ -168,7 +159,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
 
         Public Sub Display()
-            m_app.Shown(Me)
+            Session.Application.Shown(Me)
         End Sub
     End Class
 
@@ -216,7 +207,6 @@ Namespace Microsoft.Office.Interop.Outlook
 
     Public Class MailItem
         Private ReadOnly m_session As [NameSpace]
-
 
         Public Property Subject As String = ""
         Public Property Body As String = ""
