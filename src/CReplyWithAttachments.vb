@@ -416,11 +416,13 @@ ErrorHandler:
 
             If ReplyToAllRecipients Then
                 myReplyAction = ""
-                ' Only this module's own "ReplyToAllMonitor" setting decides here. The
-                ' warning-wanted setting and whether ReplyToAllMonitor.dll exists are not
-                ' consulted. The string is converted to Boolean, so a value that doesn't parse
-                ' raises and goes to the handler.
-                If GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "ReplyToAllMonitor", "False") Then
+                ' The same settings decide as on the explorer path: with the warning turned off
+                ' the reply is allowed; else the monitor is asked when its DLL sits beside this
+                ' assembly and it is switched on under the shared section. The strings are
+                ' converted to Boolean, so a value that doesn't parse raises and goes to the handler.
+                If Not CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "ReplyToAllWarningWanted", "True")) Then
+                    myReplyAction = "Allow"
+                ElseIf System.IO.File.Exists(My.Application.Info.DirectoryPath + "\" + "ReplyToAllMonitor.dll") And CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle(), "ElnetoSoftware", "ReplyToAllMonitor", "False")) Then
                     With myResponse
                         ' Save is needed first because an unsaved reply has no EntryID, and the
                         ' monitor is handed that EntryID. The subject ends unchanged.

@@ -43,6 +43,15 @@ Public Class Mailbox
         m_settings.Add({settingSection, key})
     End Sub
 
+    ' The monitor is asked where its DLL lies in the program's folder (the module's own where no
+    ' program is the entry) and it is switched on under the shared section.
+    Private Shared ReadOnly MonitorDll As String = Path.Combine(Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(CReplyWithAttachments).Assembly).Location), "ReplyToAllMonitor.dll")
+
+    Public Sub InstallMonitor()
+        IO.File.WriteAllText(MonitorDll, "")
+        Setting("ElnetoSoftware", "ReplyToAllMonitor", "True")
+    End Sub
+
     ' The replies that inspectors show, oldest first.
     Public Function Replies() As List(Of MailItem)
         Replies = New List(Of MailItem)
@@ -75,6 +84,7 @@ Public Class Mailbox
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Engine.Shutdown()
+        IO.File.Delete(MonitorDll)
         For Each saved In m_settings
             If GetSetting(CYSUtil.YSUtil_GetAppTitle(), saved(0), saved(1)) <> "" Then DeleteSetting(CYSUtil.YSUtil_GetAppTitle(), saved(0), saved(1))
         Next
@@ -208,26 +218,19 @@ Public Class ExplorerTests
         End Using
     End Sub
 
-    ' The monitor is asked where its DLL lies in the program's folder (the module's own where no
-    ' program is the entry) and it is switched on; without a monitor module, the engine answers "error".
+    ' Without a monitor module, the engine answers "error".
     <Theory>
     <InlineData("Deny", False)>
     <InlineData(Nothing, True)>
     Public Sub Button3AsksTheMonitorWhichKeepsOrDeletesTheReply(ByVal answer As String, ByVal kept As Boolean)
-        Dim monitorDll = Path.Combine(Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(CReplyWithAttachments).Assembly).Location), "ReplyToAllMonitor.dll")
-        File.WriteAllText(monitorDll, "")
-        Try
-            Using box As New Mailbox(answer)
-                box.Setting("ElnetoSoftware", "ReplyToAllMonitor", "True")
-                box.Receive("Report", "notes.txt")
-                box.Engine.PressButton(3)
+        Using box As New Mailbox(answer)
+            box.InstallMonitor()
+            box.Receive("Report", "notes.txt")
+            box.Engine.PressButton(3)
 
-                Assert.Equal(kept, box.Replies().Count = 1)
-                Assert.Equal(kept, box.Drafts.Count = 1)
-            End Using
-        Finally
-            File.Delete(monitorDll)
-        End Try
+            Assert.Equal(kept, box.Replies().Count = 1)
+            Assert.Equal(kept, box.Drafts.Count = 1)
+        End Using
     End Sub
 
     <Fact>
@@ -272,15 +275,15 @@ Public Class InspectorTests
         End Using
     End Sub
 
-    ' With the module's own ReplyToAllMonitor setting on, the monitor decides; without a monitor
-    ' module loaded, the engine answers "error".
+    ' As from the explorer, the monitor installed and switched on under the shared section decides;
+    ' without a monitor module loaded, the engine answers "error".
     <Theory>
     <InlineData("Allow", True)>
     <InlineData("Deny", False)>
     <InlineData(Nothing, True)>
     Public Sub Button4AsksTheMonitorWhichKeepsOrDeletesTheReply(ByVal answer As String, ByVal kept As Boolean)
         Using box As New Mailbox(answer)
-            box.Setting(Mailbox.Section, "ReplyToAllMonitor", "True")
+            box.InstallMonitor()
             Dim original = box.Receive("Report", "notes.txt")
             original.Display()
             box.Engine.PressButton(4)
@@ -301,7 +304,7 @@ Public Class InspectorTests
     <Fact>
     Public Sub MenuIds2And4DoWhatButtons2And4Do()
         Using box As New Mailbox()
-            box.Setting(Mailbox.Section, "ReplyToAllMonitor", "True")
+            box.Setting(Mailbox.Section, "ReplyToAllWarningWanted", "False")
             Dim original = box.Receive("Report", "notes.txt")
             original.Display()
             box.Engine.RunMenu("ReplyWithAttachments", 2)
