@@ -187,10 +187,8 @@ ErrorHandler:
             m_rdoSession.MAPIOBJECT = olMapi.MAPIOBJECT
         End If
 
-        ' Button ids 1 and 3 must match the explorer constants, because YSButtonAction dispatches
-        ' on them.
-        m_engine.YSAddButtonExplorer(Me, 1, 0, m_friendlyName, , explorer, m_section, m_friendlyName)
-        m_engine.YSAddButtonExplorer(Me, 3, 0, "Reply All With Attachments", , explorer, "ReplyAllWithAttachments", "Reply All With Attachments")
+        m_engine.YSAddButtonExplorer(Me, m_explorerReplyWithAttachmentsButtonId, 0, m_friendlyName, , explorer, m_section, m_friendlyName)
+        m_engine.YSAddButtonExplorer(Me, m_explorerReplyAllWithAttachmentsButtonId, 0, "Reply All With Attachments", , explorer, "ReplyAllWithAttachments", "Reply All With Attachments")
 
         olMapi = Nothing
         olApp = Nothing
@@ -209,10 +207,8 @@ ErrorHandler:
     Private Function IModuleAPI_YSInspectorOpen(ByVal inspector As Inspector) As Integer Implements IModuleAPI.YSInspectorOpen
         On Error GoTo ErrorHandler
 
-        ' Button ids 2 and 4 must match the inspector constants, because YSButtonAction dispatches
-        ' on them.
-        m_engine.YSAddButtonInspector(Me, 2, 0, m_friendlyName, , inspector, m_section, m_friendlyName)
-        m_engine.YSAddButtonInspector(Me, 4, 0, "Reply All With Attachments", , inspector, "ReplyAllWithAttachments", "Reply All With Attachments")
+        m_engine.YSAddButtonInspector(Me, m_inspectorReplyWithAttachmentsButtonId, 0, m_friendlyName, , inspector, m_section, m_friendlyName)
+        m_engine.YSAddButtonInspector(Me, m_inspectorReplyAllWithAttachmentsButtonId, 0, "Reply All With Attachments", , inspector, "ReplyAllWithAttachments", "Reply All With Attachments")
 
         Exit Function
 ErrorHandler:
