@@ -128,57 +128,57 @@ ErrorHandler:
         Dim contactsFolder As MAPIFolder
         Dim draftsFolder As MAPIFolder
         Dim outboxFolder As MAPIFolder
-        Dim i As Integer
+        Dim lineNumber As Integer
 
-        i = 2
+        lineNumber = 2
 
         'Get some additional necessary folder entryIDs and store IDs.
         EnsureSettings()
 
-        i = 40
+        lineNumber = 40
         'Outbox
         outboxFolder = explorer.Session.GetDefaultFolder(OlDefaultFolders.olFolderOutbox)
 
-        i = 42
+        lineNumber = 42
         m_outboxFolderEntryId = outboxFolder.EntryID
         outboxFolder = Nothing
 
         'Sent items
-        i = 60
+        lineNumber = 60
         olFolder = explorer.Session.GetDefaultFolder(OlDefaultFolders.olFolderSentMail)
 
-        i = 62
+        lineNumber = 62
         m_sentItemsFolderEntryId = olFolder.EntryID
 
-        i = 64
+        lineNumber = 64
         m_sentItemsFolderStoreId = olFolder.StoreID
         olFolder = Nothing
 
         'Contacts
-        i = 60
+        lineNumber = 60
         contactsFolder = explorer.Session.GetDefaultFolder(OlDefaultFolders.olFolderContacts)
-        i = 62
+        lineNumber = 62
         m_contactsFolderEntryId = contactsFolder.EntryID
-        i = 64
+        lineNumber = 64
         m_contactsFolderStoreId = contactsFolder.StoreID
         olFolder = Nothing
 
         'Drafts
-        i = 60
+        lineNumber = 60
         draftsFolder = explorer.Session.GetDefaultFolder(OlDefaultFolders.olFolderDrafts)
-        i = 62
+        lineNumber = 62
         m_draftsFolderEntryId = draftsFolder.EntryID
-        i = 64
+        lineNumber = 64
         m_draftsFolderStoreId = draftsFolder.StoreID
         olFolder = Nothing
 
-        i = 100
+        lineNumber = 100
 
         olApp = m_engine.olApp
         olMapi = m_engine.olApp.GetNamespace("MAPI")
 
         If My.Computer.Network.IsAvailable Then
-            i = 110
+            lineNumber = 110
             ' Without a network the RDO session stays Nothing, and that value is what the
             ' attachment and RDO helpers receive.
             m_rdoSession = CreateObject("SSOutlook.SSRDOSession")
@@ -230,9 +230,9 @@ ErrorHandler:
         Dim olApp As Application
         Dim numberOfEmailsSelected As Integer
         Dim olItem As Object
-        Dim dummy As Integer
+        Dim lineNumber As Integer
 
-        dummy = 2
+        lineNumber = 2
 
         olApp = m_engine.olApp
 
@@ -280,7 +280,7 @@ ErrorHandler:
 
         Exit Function
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(dummy) + ".  Reason: " + Err.Description, MsgBoxResult.Ok, "ReplyWithAttachments.YSButtonAction")
+        CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(lineNumber) + ".  Reason: " + Err.Description, MsgBoxResult.Ok, "ReplyWithAttachments.YSButtonAction")
         Err.Clear()
     End Function
 
@@ -468,7 +468,7 @@ ErrorHandler:
         'Note that if you are modifying and saving in Outlook, you need to refetch
         '   the RDO object before working with it.
         Dim isSigned_Renamed As Boolean
-        Dim dummy As Integer
+        Dim lineNumber As Integer
         Dim olApp As Application
         Dim olVersion As String
         Dim myRDOItem As Redemption.RDOMail
@@ -477,23 +477,23 @@ ErrorHandler:
         Dim useRedemption As Boolean
 
 
-        dummy = 2
+        lineNumber = 2
 
         FetchRDOMail = Nothing
         myRDOItem = Nothing
 
-        dummy = 4
+        lineNumber = 4
         WriteToLog("ProcessItem", "Entering with subject '" + olItem.Subject + "' and type '" + TypeName(olItem) + "'")
         WriteToLog("ProcessItem", "olMailItem.Saved: " + CStr(olItem.Saved))
         WriteToLog("ProcessItem", "olMailItem.Sent: " + CStr(olItem.Sent))
         WriteToLog("ProcessItem", "olMailItem.Submitted: " + CStr(olItem.Submitted))
         WriteToLog("ProcessItem", "olMailItem.Attachments: " + CStr(olItem.Attachments.Count))
 
-        dummy = 6
+        lineNumber = 6
         ' A class on the excluded list returns Nothing without touching the item.
         If MyAllowedMessageClass(olItem.MessageClass) = True Then
 
-            dummy = 8
+            lineNumber = 8
             useRedemption = True
 
             olApp = m_engine.olApp
@@ -512,7 +512,7 @@ ErrorHandler:
                 useRedemption = False
             End If
 
-            dummy = 10
+            lineNumber = 10
             ' From here until the handler is restored, errors are ignored. A failed lookup then
             ' shows up only as Nothing in the checks below.
             On Error Resume Next
@@ -521,22 +521,22 @@ ErrorHandler:
                 WriteToLog("ProcessItem", "Calling Save on " + CYSUtil.OutlookTypeName(olItem) + " with subject '" + olItem.Subject + "'")
             End If
 
-            dummy = 500
+            lineNumber = 500
             isSigned_Renamed = IsItSignedOrEncrypted(olItem)
 
             ' The second argument says whether the item is signed or encrypted. If it is, the
             ' wrapper is swapped for its decrypted message.
             myRDOItem = m_rdoSession.GetRDOObjectFromOutlookObject(olItem, isSigned_Renamed)
             If isSigned_Renamed Then
-                dummy = 502
+                lineNumber = 502
                 myRDOEncryptedMessage = myRDOItem
                 myRDOItem = Nothing
 
-                dummy = 504
+                lineNumber = 504
                 myRDOItem = myRDOEncryptedMessage.GetDecryptedMessage
             End If
 
-            dummy = 20
+            lineNumber = 20
             WriteToLog("YSButtonAction", "Number of RDO attachments: " + CStr(myRDOItem.Attachments.Count))
             WriteToLog("YSButtonAction", "Number of Outlook attachments: " + CStr(olItem.Attachments.Count))
             ' A count that differs from Outlook's marks the RDO copy as out of date, so it is
@@ -546,14 +546,14 @@ ErrorHandler:
                 myRDOItem = Nothing
             End If
 
-            dummy = 22
+            lineNumber = 22
 
             If myRDOItem Is Nothing Then
                 myMessageId = olItem.EntryID
                 myRDOItem = m_rdoSession.GetMessageFromID(myMessageId)
 
                 If myRDOItem Is Nothing Then
-                    dummy = 24
+                    lineNumber = 24
                     ' As a last resort, the item is looked up in Drafts by exact subject.
                     myRDOItem = FindInDrafts(m_rdoSession, olItem.Subject)
                 End If
@@ -577,7 +577,7 @@ ErrorHandler:
 
         Exit Function
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(dummy), , "ReplyWithAttachments.FetchRDOMail")
+        CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(lineNumber), , "ReplyWithAttachments.FetchRDOMail")
     End Function
 
     Private Function IsItSignedOrEncrypted(ByVal olEmail As Object) As Boolean
@@ -768,26 +768,26 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim dummy As Integer
+        Dim lineNumber As Integer
 
-        dummy = 4
+        lineNumber = 4
 
         ' This runs on every explorer open while InitializeWanted is True, the default, since
         ' nothing here clears it.
         If CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, m_prefInitializeWanted, CStr(True))) Then
             ' Only this exact licensed user name gets the UI disabled.
             If Me.User = "Contoso Legal Group" Then
-                dummy = 6
+                lineNumber = 6
                 SaveSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "UIEnabled", "False")
             Else
-                dummy = 8
+                lineNumber = 8
             End If
 
         End If
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(dummy) + ".  Reason:" + Err.Description, , "ReplyWithAttachments.EnsureDefaultSettings")
+        CYSUtil.YSUtil_MsgBox("Error occurred at line " + CStr(lineNumber) + ".  Reason:" + Err.Description, , "ReplyWithAttachments.EnsureDefaultSettings")
     End Sub
 
     Private Function FetchCurrentItem(Optional ByVal olInsp As Outlook.Inspector = Nothing) As Object
