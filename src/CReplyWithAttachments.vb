@@ -467,7 +467,7 @@ ErrorHandler:
         'Fetches an RDO item to work with given either an Outlook object
         'Note that if you are modifying and saving in Outlook, you need to refetch
         '   the RDO object before working with it.
-        Dim isSigned_Renamed As Boolean
+        Dim isSigned As Boolean
         Dim lineNumber As Integer
         Dim olApp As Application
         Dim olVersion As String
@@ -522,12 +522,12 @@ ErrorHandler:
             End If
 
             lineNumber = 500
-            isSigned_Renamed = IsItSignedOrEncrypted(olItem)
+            isSigned = IsItSignedOrEncrypted(olItem)
 
             ' The second argument says whether the item is signed or encrypted. If it is, the
             ' wrapper is swapped for its decrypted message.
-            myRDOItem = m_rdoSession.GetRDOObjectFromOutlookObject(olItem, isSigned_Renamed)
-            If isSigned_Renamed Then
+            myRDOItem = m_rdoSession.GetRDOObjectFromOutlookObject(olItem, isSigned)
+            If isSigned Then
                 lineNumber = 502
                 myRDOEncryptedMessage = myRDOItem
                 myRDOItem = Nothing
